@@ -37,7 +37,7 @@ Public Class WebForm1
     ''' ASP.NET builds a new page for each request, so this object is new on every postback and
     ''' holds no connection from an earlier click.
     ''' </summary>
-    Dim objPop As New vbMail.pop
+    Dim objPop As New vbMail.Pop3Client
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here

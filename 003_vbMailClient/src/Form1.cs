@@ -47,7 +47,7 @@ namespace vbMailClient
 		//Required by the Windows Form Designer
 		private System.ComponentModel.IContainer components;
 		
-		private pop objPop;
+		private Pop3Client objPop;
 		
 		/// <summary>
 		/// Windows Forms needs a single-threaded apartment on the UI thread.
@@ -63,7 +63,7 @@ namespace vbMailClient
 			
 			// Created before InitializeComponent so the pop object exists before any button can
 			// raise a Click handler that uses it.
-			this.objPop = new vbMail.pop();
+			this.objPop = new vbMail.Pop3Client();
 			
 			InitializeComponent();
 		}
