@@ -75,9 +75,12 @@ Public Class Pop3Client
         If blnConnect Then
             sckTcpClient.Close()
             sckStreamSocket.Close()
+            blnConnect = False
         End If
     End Sub
     Public Sub connect(ByVal Server As String)
+        closeConnection()
+        sckTcpClient = New TcpClient
         Try
             sckTcpClient.Connect(Server, 110)
             sckStreamSocket = sckTcpClient.GetStream()
@@ -163,10 +166,10 @@ Public Class Pop3Client
     End Sub
 
     Private Sub getHeader(ByVal strHeader As String)
-        _strTo = Regex.Match(strHeader, "\nTo:(?<to>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("to").Value
-        _strFrom = Regex.Match(strHeader, "\nFrom:(?<from>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("from").Value
-        _strCC = Regex.Match(strHeader, "\nCC:(?<cc>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("cc").Value
-        _strSubject = Regex.Match(strHeader, "\nSubject:(?<subject>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("subject").Value
+        _strTo = Regex.Match(strHeader, "\nTo:(?<to>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("to").Value.Trim()
+        _strFrom = Regex.Match(strHeader, "\nFrom:(?<from>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("from").Value.Trim()
+        _strCC = Regex.Match(strHeader, "\nCC:(?<cc>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("cc").Value.Trim()
+        _strSubject = Regex.Match(strHeader, "\nSubject:(?<subject>[^\n]+)\n", RegexOptions.IgnoreCase).Groups("subject").Value.Trim()
     End Sub
 
     Public Sub mailboxStats()
