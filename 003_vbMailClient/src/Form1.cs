@@ -584,14 +584,13 @@ namespace vbMailClient
 			// Read only after mailboxStats() above, so the count reflects the current mailbox;
 			// with zero messages the loop body never runs.
 			int count = objPop.intMessageCount;
+			listMail.Items.Clear();
 			// POP message numbers start at 1, so the loop runs from 1 through the count inclusive;
 			// the list row text is that same number.
 			for (int i = first; i <= count; i = i + 1) {
 				// getMailHeader must come before strSubject is read, because the subject is taken
 				// from the header last fetched for message i.
 				objPop.getMailHeader(i);
-				// Rows are appended without clearing listMail first, so connecting twice lists the
-				// same messages again.
 				ListViewItem item = listMail.Items.Add(StringType.FromInteger(i));
 				item.SubItems.Add(objPop.strSubject);
 			}
