@@ -34,13 +34,15 @@ Public Class WebForm1
 #End Region
 
     ''' <summary>
-    ''' ASP.NET builds a new page for each request, so this object is new on every postback and
-    ''' holds no connection from an earlier click.
+    ''' ASP.NET builds a new page for each request; Page_Load swaps this object for the one kept in
+    ''' the session state, so a click reaches the connection that an earlier click opened.
     ''' </summary>
     Dim objPop As New vbMail.Pop3Client
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
+        If Session("objPop") Is Nothing Then Session("objPop") = objPop
+        objPop = Session("objPop")
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
