@@ -89,7 +89,7 @@ Public Class Pop3Client
         End Try
     End Sub
 
-    Private Function getServerData() As String
+    Private Function getServerData(Optional ByVal blnMultiLine As Boolean = False) As String
         Dim inStream(CInt(sckTcpClient.ReceiveBufferSize)) As [Byte]
         Dim GetData As String = ""
         Dim intRead As Integer
@@ -98,7 +98,7 @@ Public Class Pop3Client
             GetData &= System.Text.ASCIIEncoding.ASCII.GetString(inStream, 0, intRead)
             Array.Clear(inStream, 0, inStream.Length)
             System.Threading.Thread.Sleep(250)
-        Loop While sckStreamSocket.DataAvailable
+        Loop While intRead > 0 AndAlso (sckStreamSocket.DataAvailable OrElse Not GetData.EndsWith(If(blnMultiLine AndAlso chekMessage(GetData), vbCrLf & "." & vbCrLf, vbCrLf)))
         Return GetData
     End Function
 
@@ -106,7 +106,7 @@ Public Class Pop3Client
         Dim outStream As [Byte]() = System.Text.ASCIIEncoding.ASCII.GetBytes(Cmd & vbCrLf)
         'Eine CMD an den Mailserver senden
         sckStreamSocket.Write(outStream, 0, outStream.Length)
-        Return Me.getServerData
+        Return Me.getServerData(Cmd.StartsWith("RETR") OrElse Cmd.StartsWith("TOP"))
     End Function
 
     Private Function chekMessage(ByVal strMessage As String) As Boolean

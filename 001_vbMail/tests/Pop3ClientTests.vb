@@ -61,6 +61,37 @@ Public Class Pop3ClientTests
     End Sub
 
     <Fact>
+    Public Sub GetMessageWaitsForTheWholeReplyOfASlowServer()
+        ' A server on 127.0.0.3 that sends the RETR reply in two parts, 600 ms apart.
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.0.3"), 110)
+        listener.Start()
+        Dim slowServer As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                    Dim stream As Net.Sockets.NetworkStream = client.GetStream()
+                    Dim reader As New IO.StreamReader(stream)
+                    Dim send = Sub(reply As String) stream.Write(Text.Encoding.ASCII.GetBytes(reply), 0, reply.Length)
+                    send("+OK ready" & vbCrLf)
+                    reader.ReadLine()
+                    send("+OK 40 octets" & vbCrLf & "Subject: Ciao" & vbCrLf & vbCrLf)
+                    Threading.Thread.Sleep(600)
+                    send("ci vediamo domani" & vbCrLf & "." & vbCrLf)
+                    reader.ReadLine()
+                    send("+OK" & vbCrLf & "Subject: Ciao" & vbCrLf & vbCrLf & "." & vbCrLf)
+                    reader.ReadLine()
+                End Using
+            End Sub)
+        Dim objPop As New Pop3Client
+        objPop.connect("127.0.0.3")
+        objPop.getMessage(1)
+        objPop.closeConnection()
+        slowServer.Wait()
+        listener.Stop()
+        Assert.Contains("ci vediamo domani", objPop.strMessage)
+        Assert.Equal("Ciao", objPop.strSubject)
+    End Sub
+
+    <Fact>
     Public Sub DeleteMessageDropsItFromTheCount()
         Dim objPop As Pop3Client = loggedIn()
         Assert.True(objPop.deleteMessage(3))
