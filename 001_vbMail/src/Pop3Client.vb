@@ -84,8 +84,9 @@ Public Class Pop3Client
         Try
             sckTcpClient.Connect(Server, 110)
             sckStreamSocket = sckTcpClient.GetStream()
-            If chekMessage(Me.getServerData) Then blnConnect = True
+            If chekMessage(Me.getServerData) Then blnConnect = True Else sckTcpClient.Close()
         Catch
+            sckTcpClient.Close()
         End Try
     End Sub
 
