@@ -84,10 +84,10 @@ Public Class Pop3Client
         Try
             sckTcpClient.Connect(Server, 110)
             sckStreamSocket = sckTcpClient.GetStream()
-            If chekMessage(Me.getServerData) Then blnConnect = True Else sckTcpClient.Close()
+            If chekMessage(Me.getServerData) Then blnConnect = True
         Catch
-            sckTcpClient.Close()
         End Try
+        If Not blnConnect Then sckTcpClient.Close()
     End Sub
 
     Private Function getServerData(Optional ByVal blnMultiLine As Boolean = False) As String
