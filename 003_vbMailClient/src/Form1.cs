@@ -367,81 +367,55 @@ namespace vbMailClient
 			//
 			//txtServer
 			//
-			System.Windows.Forms.TextBox _txtServer = this.txtServer;
-			System.Drawing.Size _Size_1 = new System.Drawing.Size(176, 20);
-			System.Drawing.Point _Point_0 = new System.Drawing.Point(80, 24);
-			_txtServer.Location = _Point_0;
+			this.txtServer.Location = new System.Drawing.Point(80, 24);
 			this.txtServer.Name = "txtServer";
-			System.Windows.Forms.TextBox _txtServer_1 = this.txtServer;
-			_Size_1 = new System.Drawing.Size(176, 20);
-			_txtServer_1.Size = _Size_1;
+			this.txtServer.Size = new System.Drawing.Size(176, 20);
 			this.txtServer.TabIndex = 0;
 			this.txtServer.Text = "";
 			//
 			//txtUserName
 			//
-			System.Windows.Forms.TextBox _txtUserName = this.txtUserName;
-			_Point_0 = new System.Drawing.Point(80, 64);
-			_txtUserName.Location = _Point_0;
+			this.txtUserName.Location = new System.Drawing.Point(80, 64);
 			this.txtUserName.Name = "txtUserName";
-			System.Windows.Forms.TextBox _txtUserName_1 = this.txtUserName;
-			_Size_1 = new System.Drawing.Size(176, 20);
-			_txtUserName_1.Size = _Size_1;
+			this.txtUserName.Size = new System.Drawing.Size(176, 20);
 			this.txtUserName.TabIndex = 1;
 			this.txtUserName.Text = "";
 			//
 			//txtPassword
 			//
-			System.Windows.Forms.TextBox _txtPassword = this.txtPassword;
-			_Point_0 = new System.Drawing.Point(336, 64);
-			_txtPassword.Location = _Point_0;
+			this.txtPassword.Location = new System.Drawing.Point(336, 64);
 			this.txtPassword.Name = "txtPassword";
-			System.Windows.Forms.TextBox _txtPassword_1 = this.txtPassword;
-			_Size_1 = new System.Drawing.Size(216, 20);
-			_txtPassword_1.Size = _Size_1;
+			this.txtPassword.Size = new System.Drawing.Size(216, 20);
 			this.txtPassword.TabIndex = 2;
 			this.txtPassword.Text = "";
 			//
 			//Label1
 			//
-			System.Windows.Forms.Label _Label1 = this.Label1;
-			_Point_0 = new System.Drawing.Point(24, 24);
-			_Label1.Location = _Point_0;
+			this.Label1.Location = new System.Drawing.Point(24, 24);
 			this.Label1.Name = "Label1";
-			System.Windows.Forms.Label _Label1_1 = this.Label1;
-			_Size_1 = new System.Drawing.Size(48, 16);
-			_Label1_1.Size = _Size_1;
+			this.Label1.Size = new System.Drawing.Size(48, 16);
 			this.Label1.TabIndex = 3;
 			this.Label1.Text = "Server";
 			//
 			//Label2
 			//
-			System.Windows.Forms.Label _Label2 = this.Label2;
-			_Point_0 = new System.Drawing.Point(16, 64);
-			_Label2.Location = _Point_0;
+			this.Label2.Location = new System.Drawing.Point(16, 64);
 			this.Label2.Name = "Label2";
-			System.Windows.Forms.Label _Label2_1 = this.Label2;
-			_Size_1 = new System.Drawing.Size(64, 23);
-			_Label2_1.Size = _Size_1;
+			this.Label2.Size = new System.Drawing.Size(64, 23);
 			this.Label2.TabIndex = 4;
 			this.Label2.Text = "User name";
 			//
 			//Label3
 			//
-			System.Windows.Forms.Label _Label3 = this.Label3;
-			_Point_0 = new System.Drawing.Point(280, 64);
-			_Label3.Location = _Point_0;
+			this.Label3.Location = new System.Drawing.Point(280, 64);
 			this.Label3.Name = "Label3";
-			System.Windows.Forms.Label _Label3_1 = this.Label3;
-			_Size_1 = new System.Drawing.Size(56, 23);
-			_Label3_1.Size = _Size_1;
+			this.Label3.Size = new System.Drawing.Size(56, 23);
 			this.Label3.TabIndex = 5;
 			this.Label3.Text = "Password";
 			//
 			//GroupBox1
 			//
-			System.Windows.Forms.GroupBox _GroupBox1 = this.GroupBox1;
-			System.Windows.Forms.Control[] _Values_0__1 = {
+			this.GroupBox1.Controls.AddRange(new System.Windows.Forms.Control[] {
 				this.Button2,
 				this.Button1,
 				this.Label1,
@@ -450,33 +424,24 @@ namespace vbMailClient
 				this.txtUserName,
 				this.Label3,
 				this.txtPassword
-			};
-			_GroupBox1.Controls.AddRange(_Values_0__1);
-			System.Drawing.Size _Size_1__2 = new System.Drawing.Size(576, 100);
-			System.Drawing.Point _Point_0__3 = new System.Drawing.Point(8, 8);
-			_GroupBox1.Location = _Point_0__3;
+			});
+			this.GroupBox1.Location = new System.Drawing.Point(8, 8);
 			this.GroupBox1.Name = "GroupBox1";
-			System.Windows.Forms.GroupBox _GroupBox1_1 = this.GroupBox1;
-			_Size_1__2 = new System.Drawing.Size(576, 100);
-			_GroupBox1_1.Size = _Size_1__2;
+			this.GroupBox1.Size = new System.Drawing.Size(576, 100);
 			this.GroupBox1.TabIndex = 6;
 			this.GroupBox1.TabStop = false;
 			this.GroupBox1.Text = "Connessione";
 			//
 			//Button2
 			//
-			System.Windows.Forms.Button _Button2 = this.Button2;
-			_Point_0__3 = new System.Drawing.Point(368, 24);
-			_Button2.Location = _Point_0__3;
+			this.Button2.Location = new System.Drawing.Point(368, 24);
 			this.Button2.Name = "Button2";
 			this.Button2.TabIndex = 7;
 			this.Button2.Text = "Disconetti";
 			//
 			//Button1
 			//
-			System.Windows.Forms.Button _Button1 = this.Button1;
-			_Point_0__3 = new System.Drawing.Point(280, 24);
-			_Button1.Location = _Point_0__3;
+			this.Button1.Location = new System.Drawing.Point(280, 24);
 			this.Button1.Name = "Button1";
 			this.Button1.TabIndex = 6;
 			this.Button1.Text = "Connetti";
@@ -485,33 +450,23 @@ namespace vbMailClient
 			//
 			this.txtMessages.AllowDrop = true;
 			this.txtMessages.Dock = System.Windows.Forms.DockStyle.Bottom;
-			System.Windows.Forms.TextBox _txtMessages = this.txtMessages;
-			_Point_0__3 = new System.Drawing.Point(0, 245);
-			_txtMessages.Location = _Point_0__3;
+			this.txtMessages.Location = new System.Drawing.Point(0, 245);
 			this.txtMessages.Multiline = true;
 			this.txtMessages.Name = "txtMessages";
 			this.txtMessages.ScrollBars = System.Windows.Forms.ScrollBars.Vertical;
-			System.Windows.Forms.TextBox _txtMessages_1 = this.txtMessages;
-			_Size_1__2 = new System.Drawing.Size(592, 32);
-			_txtMessages_1.Size = _Size_1__2;
+			this.txtMessages.Size = new System.Drawing.Size(592, 32);
 			this.txtMessages.TabIndex = 7;
 			this.txtMessages.Text = "";
 			//
 			//listMail
 			//
-			System.Windows.Forms.ListView.ColumnHeaderCollection _Collection_0 = this.listMail.Columns;
-			System.Windows.Forms.ColumnHeader[] _Values_0__2 = {
+			this.listMail.Columns.AddRange(new System.Windows.Forms.ColumnHeader[] {
 				this.columnID,
 				this.columnObject
-			};
-			_Collection_0.AddRange(_Values_0__2);
-			System.Windows.Forms.ListView _listMail = this.listMail;
-			_Point_0__3 = new System.Drawing.Point(8, 112);
-			_listMail.Location = _Point_0__3;
+			});
+			this.listMail.Location = new System.Drawing.Point(8, 112);
 			this.listMail.Name = "listMail";
-			System.Windows.Forms.ListView _listMail_1 = this.listMail;
-			_Size_1__2 = new System.Drawing.Size(576, 128);
-			_listMail_1.Size = _Size_1__2;
+			this.listMail.Size = new System.Drawing.Size(576, 128);
 			this.listMail.TabIndex = 8;
 			this.listMail.View = System.Windows.Forms.View.Details;
 			//
@@ -527,15 +482,12 @@ namespace vbMailClient
 			//Form1
 			//
 			this.AutoScaleBaseSize = new System.Drawing.Size(5, 13);
-			System.Drawing.Size _Size_0 = new System.Drawing.Size(592, 277);
-			this.ClientSize = _Size_0;
-			System.Windows.Forms.Control.ControlCollection _Collection_1 = this.Controls;
-			System.Windows.Forms.Control[] _Values_1 = {
+			this.ClientSize = new System.Drawing.Size(592, 277);
+			this.Controls.AddRange(new System.Windows.Forms.Control[] {
 				this.listMail,
 				this.txtMessages,
 				this.GroupBox1
-			};
-			_Collection_1.AddRange(_Values_1);
+			});
 			this.Name = "Form1";
 			this.Text = "Form1";
 			this.GroupBox1.ResumeLayout(false);
